@@ -101,7 +101,7 @@ Partial Public Class ws_GenerarDocumentosUBS
         ' ---------------------------------------------------------------------
         Dim numero As Long
         If Long.TryParse(valor, numero) Then
-            Return numero.ToString(Globalization.CultureInfo.InvariantCulture)
+            Return numero.ToString(System.Globalization.CultureInfo.InvariantCulture)
         End If
         Return "NULL"
     End Function
