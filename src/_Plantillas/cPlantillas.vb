@@ -197,13 +197,14 @@ Namespace _Plantillas
                 End Using
 
                 Dim rutaDocx As String = rutaFicherosTemporales & nombreSalida & ".DOCX"
-                File.WriteAllBytes(rutaDocx, unido.ToArray())
+                Dim documentoUnido() As Byte = unido.ToArray()
+                File.WriteAllBytes(rutaDocx, documentoUnido)
                 If enPDF = 1 Then
                     Dim rutaPdf As String = rutaFicherosTemporales & nombreSalida & ".PDF"
                     Convertir(rutaDocx, "pdf", rutaPdf)
                     Return File.ReadAllBytes(rutaPdf)
                 End If
-                Return unido.ToArray()
+                Return documentoUnido
             End Function
 
             Protected Shared Function Intentar(ByVal accion As Action, ByRef mensajeError As String) As Boolean
@@ -303,8 +304,7 @@ Namespace _Plantillas
                 End If
                 If datos.Length > 4 AndAlso datos(0) = &HD0 AndAlso datos(1) = &HCF AndAlso datos(2) = &H11 AndAlso datos(3) = &HE0 Then
                     File.WriteAllBytes(rutaBase & ".doc", datos)
-                    Convertir(rutaBase & ".doc", "docx", rutaBase & ".docx")
-                    Return File.ReadAllBytes(rutaBase & ".docx")
+                    Return File.ReadAllBytes(RutaDocx(rutaBase & ".doc"))
                 End If
                 Throw New InvalidDataException("El documento no es un fichero Word")
             End Function
