@@ -56,11 +56,11 @@ Partial Public Class ws_GenerarDocumentosUBS
         salidaPDF = Request.QueryString("pdf")
         timeOut = Request.QueryString("timeOut")
 
-        If salidaPDF = Nothing Then
+        If salidaPDF <> "1" Then
             salidaPDF = "0"
         End If
 
-        If timeOut = Nothing Then
+        If Not Integer.TryParse(timeOut, Nothing) Then
             timeOut = "1000"
         End If
 
@@ -277,8 +277,8 @@ Partial Public Class ws_GenerarDocumentosUBS
             listaScriptUnir.Add(" function unir" & j & "() { unirDocumentos(" & _
                                     idAgenda & "," & _
                                       grupo & "," & _
-                                      idPack & ",'" & _
-                                       nombregrupo & "','" & _
+                                      idPack & "," & _
+                                       Str2JavascriptParametro(nombregrupo, "'") & ",'" & _
                                        j & "'," & salidaPDF & "); procesando('rowUnir" & (j + 1) & "'); setTimeout(unir" & (j + 1) & "," & timeOut & ");}")
 
             select2.MoveNext()
@@ -766,6 +766,7 @@ Partial Public Class ws_GenerarDocumentosUBS
                 If datosForm Is Nothing Then
                     Me.EsError(aCom, "SustituirElementosEnPlantillas.Error al leer los datos:" & mensajeError)
                     formularioConError = True
+                    Return False
                 End If
 
                 ' Generamos el documento concreto 
@@ -797,6 +798,7 @@ Partial Public Class ws_GenerarDocumentosUBS
                             Log(aCom, "SustituirElementosEnPlantillas.buscarReemplazarDOCUMENTOSWORD=OK", 3, False)
                         Else
                             Log(aCom, "SustituirElementosEnPlantillas.buscarReemplazarDOCUMENTOSWORD=Error " + mensajeDeError, 0, False)
+                            Return False
                         End If
                     Catch ex As Exception
 
@@ -875,7 +877,7 @@ Partial Public Class ws_GenerarDocumentosUBS
                     Return Me.EsError(aCom, mensajeDeError)
                 End If
 
-                Return True
+                Return Not Me.ConError
 
             Catch ex As Exception
                 Return EsError(aCom, ex.Message)
@@ -906,7 +908,7 @@ Partial Public Class ws_GenerarDocumentosUBS
                 Do While Not selectTagsDelDocumento.EOF
                     aux = selectTagsDelDocumento.Campo(0).ToString
                     ' Por si acaso en la tabla de configuraciñon hay tags repetidos 
-                    If Not tagsaDejar.Contains(aux) Then
+                    If Not tagsaDejar.Cast(Of String).Contains(aux) Then
                         tagsaDejar.Add(aux)
                     End If
                     selectTagsDelDocumento.MoveNext()
@@ -1007,9 +1009,9 @@ Partial Public Class ws_GenerarDocumentosUBS
                     documento.CargarNombreDeCliente(aCom, IdAgenda)
 
                     documento.IdDocumentoPadre = select1.CampoSiExiste("docpadre", String.Empty).ToString
-                    documento.FormularioOrigenDeDatos = select1.CampoSiExiste("origendatos", Nothing).ToString
-                    documento.IdOrigenDeDatos = select1.CampoSiExiste("idasociado", Nothing).ToString
-                    documento.ClaveSustitucionEnPadre = select1.CampoSiExiste("tag", Nothing).ToString
+                    documento.FormularioOrigenDeDatos = select1.CampoSiExiste("origendatos", String.Empty).ToString
+                    documento.IdOrigenDeDatos = select1.CampoSiExiste("idasociado", String.Empty).ToString
+                    documento.ClaveSustitucionEnPadre = select1.CampoSiExiste("tag", String.Empty).ToString
 
                     lista1.Add(documento, documento.Id)
 

@@ -40,12 +40,19 @@ Public Class DocumentosTests
     <Fact>
     Public Sub ErrorSinPlantillaOFueraDeLaLista()
         cSitio.BaseDatos.EjecutarComando("INSERT OR REPLACE INTO [_USB_CATDOCUMENTOS] (ID, NOMBRE) VALUES (95, 'Sin plantilla')")
-        cSitio.Preparar(903, "INSERT INTO WF_PROCESO_69_DOCUMENTOS (ID, PADREID, TIPODOCUMENTO, IDCLIENTE) VALUES (9031, 903, 95, 1)")
+        Plantilla(97, "roto.docx", System.Text.Encoding.UTF8.GetBytes("esto no es Word"))
+        Plantilla(98, "nota.txt", System.Text.Encoding.UTF8.GetBytes("Hola [NOMBRE]"))
+        cSitio.Preparar(903, "INSERT INTO WF_PROCESO_69_DOCUMENTOS (ID, PADREID, TIPODOCUMENTO, IDCLIENTE) VALUES (9031, 903, 95, 1)",
+            "INSERT INTO WF_PROCESO_69_DOCUMENTOS (ID, PADREID, TIPODOCUMENTO, IDCLIENTE) VALUES (9032, 903, 97, 1)",
+            "INSERT INTO WF_PROCESO_69_DOCUMENTOS (ID, PADREID, TIPODOCUMENTO, IDCLIENTE, IDASOCIADO) VALUES (9033, 903, 98, 1, 99999)")
         Dim sitio As New cSitio
         sitio.Pagina("idAgenda=903")
 
-        Assert.StartsWith("Error", Sustituir(sitio, "9031"))
-        Assert.IsType(Of DBNull)(cSitio.Valor("SELECT DOCUMENTODATOS FROM WF_PROCESO_69_DOCUMENTOS WHERE ID = 9031"))
+        ' Sin plantilla, con una plantilla Word que no se puede abrir y sin el registro de datos del formulario
+        For Each id As String In {"9031", "9032", "9033"}
+            Assert.StartsWith("Error", Sustituir(sitio, id))
+            Assert.IsType(Of DBNull)(cSitio.Valor("SELECT DOCUMENTODATOS FROM WF_PROCESO_69_DOCUMENTOS WHERE ID = " & id))
+        Next
         Assert.StartsWith("Error", Sustituir(sitio, "9999"))
     End Sub
 

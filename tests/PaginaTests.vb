@@ -21,6 +21,11 @@ Public Class PaginaTests
         Assert.Matches("<td>Expediente inicial</td><td id=""rowUnir0""", html)
         Assert.Contains("unirDocumentos(901,91,9013,'Expediente inicial','0',0)", html)
         Assert.Contains("setTimeout(mostrarCerrarVentana,", html)
+
+        ' pdf y timeOut que no son números no pasan al script
+        html = New cSitio().Pagina("idAgenda=901&pdf=si&timeOut=2s")
+        Assert.Contains("unirDocumentos(901,91,9013,'Expediente inicial','0',0)", html)
+        Assert.Contains("setTimeout(sustituir0,1000);", html)
     End Sub
 
     <Fact>
