@@ -1033,26 +1033,26 @@ Partial Public Class ws_GenerarDocumentosUBS
             ' Recorrea la lista y crea el árbol
             '---------------------------------------------------------------------
 
-            For Each ddd As cDocumentoUBs In Lista
+            For Each documento As cDocumentoUBs In Lista
 
-                If IsNull(ddd.IdDocumentoPadre) Then
+                If IsNull(documento.IdDocumentoPadre) Then
                     ' Si es un documento padre lo ponemos protegido en la retaguardia 
-                    If Not Me.DocumentosEnArbol.Contains(ddd.Id) Then
-                        Me.DocumentosEnArbol.Add(ddd, ddd.Id)
+                    If Not Me.DocumentosEnArbol.Contains(documento.Id) Then
+                        Me.DocumentosEnArbol.Add(documento, documento.Id)
                     End If
                 Else
                     ' Si tiene padre lo buscamos en la lista y lo ponemos como hijo 
-                    If Lista.Contains(ddd.IdDocumentoPadre) Then
-                        Dim padre As cDocumentoUBs = Lista.Item(ddd.IdDocumentoPadre)
-                        If Not padre.DocumentosHijos.Contains(ddd.Id) Then
-                            padre.DocumentosHijos.Add(ddd, ddd.Id)
-                            ddd.DocumentoPadre = padre
+                    If Lista.Contains(documento.IdDocumentoPadre) Then
+                        Dim padre As cDocumentoUBs = Lista.Item(documento.IdDocumentoPadre)
+                        If Not padre.DocumentosHijos.Contains(documento.Id) Then
+                            padre.DocumentosHijos.Add(documento, documento.Id)
+                            documento.DocumentoPadre = padre
                         End If
 
                     Else
                         ' Si tiene padre y no lo hemos podido encontrar en la agenda lo insertamos para que pueda ser reemplazado más tarde ya que algún padre puede ser un hijo 
-                        If Not Me.DocumentosEnArbol.Contains(ddd.Id) Then
-                            Me.DocumentosEnArbol.Add(ddd, ddd.Id)
+                        If Not Me.DocumentosEnArbol.Contains(documento.Id) Then
+                            Me.DocumentosEnArbol.Add(documento, documento.Id)
                         End If
                     End If
                 End If
