@@ -191,15 +191,15 @@ Partial Public Class ws_GenerarDocumentosUBS
 
                 ' Creamos la función que sustituye los Tags de los documentos 
 
-                Dim idTipoDeDocumento As String
+                Dim guardarComoPDF As String
 
-                idTipoDeDocumento = 0
+                guardarComoPDF = 0
                 scriptSustituirTagsYEvolucion = " function sustituir" & i & "()  { sustituirElementosEnPlantillas(" & _
                        documento.TipoDocumento & "," & _
                        documento.Id & "," & _
                        Str2JavascriptParametro(documento.NombreCliente, "'") & "," & _
                        Str2JavascriptParametro(documento.FormularioOrigenDeDatos, "'") & "," & _
-                         idTipoDeDocumento & "," & _
+                         guardarComoPDF & "," & _
                           documento.DocumentoGenerado_Id & "," & _
                           Str2JavascriptParametro(i, "'") & "); " & vbCrLf & _
                           " procesando('row" & (i + 1) & "'); " & vbCrLf & _
