@@ -108,8 +108,6 @@ Partial Public Class ws_GenerarDocumentosUBS
 
     Private Sub CargarDocumentosEnFormulario(ByVal cCom As cComunArea, ByVal idAgenda As String, ByVal salidaPDF As String, ByVal timeOut As String)
 
-        Dim strConn As String = Get_CadCon()
-
         Dim MiColTH As HtmlTableCell
         Dim MiColTH2 As HtmlTableCell
         Dim MiColTH3 As HtmlTableCell
@@ -178,9 +176,6 @@ Partial Public Class ws_GenerarDocumentosUBS
                 MiCeldaHTML.InnerText = documento.NombreCliente
                 MiCeldaHTML2.InnerText = cCom.GetWord("¬Esperando", Nothing) & "..."
 
-                Dim imagencargando As New System.Web.UI.WebControls.Image
-                imagencargando.ImageUrl = "../images/cargando.gif"
-
                 MiCeldaHTML2.ID = "row" & i
                 MiFilaTr2.Attributes.Add("class", " PWTableCell ")
                 MiFilaTr2.Cells.Add(MiCeldaHTML)
@@ -204,10 +199,6 @@ Partial Public Class ws_GenerarDocumentosUBS
                           Str2JavascriptParametro(i, "'") & "); " & vbCrLf & _
                           " procesando('row" & (i + 1) & "'); " & vbCrLf & _
                           " setTimeout(sustituir" & i + 1 & ", " & timeOut & ");" & vbCrLf
-
-                If Not documento.DocumentoPadre Is Nothing Then
-
-                End If
 
                 scriptSustituirTagsYEvolucion &= "}"
 
@@ -260,8 +251,6 @@ Partial Public Class ws_GenerarDocumentosUBS
             Dim nombregrupo As String = CStr(CselectNombredocumento.Campo(0))
 
             MiCeldaHTML3.InnerText = nombregrupo
-            Dim imagencargando As New System.Web.UI.WebControls.Image
-            imagencargando.ImageUrl = "../images/cargando.gif"
 
             MiCeldaHTML4.ID = "rowUnir" & j
             MiFilaTrGrupo.Attributes.Add("class", " PWTableCell ")
@@ -328,9 +317,6 @@ Partial Public Class ws_GenerarDocumentosUBS
 
         Dim documentosUnidos() As Byte
         Dim nbFormatoFichero As String
-        ' Recuperamos cadena de conexión siempre que abramos una base de datos
-        ' ----------------------------------------------------------------------
-        Dim strConn As String = Get_CadCon()
         Try
 
             ' Permitimos conexiones multiples a la base de datos , por motivos de eficiencia la deshabilitamos 
@@ -511,10 +497,6 @@ Partial Public Class ws_GenerarDocumentosUBS
 
             Dim objetoDeDocumento As cDocumentoUBs
             Dim contenedorDeFichas As cGenerarDocumentosUBSAux_ = HttpContext.Current.Session.Item(MIVSESSION)
-
-            Dim strConn As String
-
-            strConn = Get_CadCon()
 
             Dim rutaFicherosTemporales As String = cUtilMisc.GetPhysycalTmpPath(cCom, HttpContext.Current.Request.PhysicalApplicationPath)
 
@@ -760,12 +742,10 @@ Partial Public Class ws_GenerarDocumentosUBS
                 ' -----------------------------------------------------
                 Log(aCom, "SustituirElementosEnPlantillas.obtener datos del formulario=" & FormularioOrigenDeDatos & " Id=" & Id, 2, False)
                 Dim mensajeError As String = String.Empty
-                Dim formularioConError As Boolean
                 Dim datosForm As cCatalogFormulario = MiPlantilla.Cargarformulario(Me.FormularioOrigenDeDatos, Me.IdOrigenDeDatos, mensajeError)
                 Log(aCom, "SustituirElementosEnPlantillas.datos form obtenidos", 3, False)
                 If datosForm Is Nothing Then
                     Me.EsError(aCom, "SustituirElementosEnPlantillas.Error al leer los datos:" & mensajeError)
-                    formularioConError = True
                     Return False
                 End If
 
@@ -833,8 +813,6 @@ Partial Public Class ws_GenerarDocumentosUBS
 
                 Dim mensajeDeError As String = String.Empty
 
-                Dim rutaFichero As String = Me.DocumentoGenerado_RutaTemporal
-
                 For Each dhijo As cDocumentoUBs In Me.DocumentosHijos
 
                     Dim claveSustitucion As String
@@ -848,7 +826,6 @@ Partial Public Class ws_GenerarDocumentosUBS
 
                         ' Si el fichero está OK insertamos una tabla en el padre obteniendo la tabla de la plnantilla del hijo
                         ' -------------------------------------------------------------------------------------------------------------
-                        Dim rutaFicheroHijo As String = dhijo.DocumentoGenerado_RutaTemporal
                         claveSustitucion = dhijo.ClaveSustitucionEnPadre
                         Log(aCom, "InsertarDocumentosHijos.InsertarTablaEnDocumento Cadena=" & claveSustitucion, 1, False)
 
