@@ -82,7 +82,6 @@ Partial Public Class ws_GenerarDocumentosUBS
     Public Shared Function Get_CadCon() As String
         ' Devuelve la cadena de conexión
         ' -------------------------------
-        Dim sCon As String
         Dim configurationAppSettings As System.Collections.Specialized.NameValueCollection = System.Configuration.ConfigurationManager.AppSettings
         Dim sNombreDelServidor As String = ""
         Dim sBaseDatos As String = ""
@@ -90,10 +89,8 @@ Partial Public Class ws_GenerarDocumentosUBS
 
         Dim str As String = ""
 
-        sCon = ConexionInicialALaBaseDeDatos( _
+        Return ConexionInicialALaBaseDeDatos( _
             configurationAppSettings, sNombreDelServidor, sBaseDatos, bSegundaEstructuraDeDatos, str)
-
-        Return sCon
     End Function
 
     Friend Shared Function IdNumericoParaSql(ByVal valor As String) As String
@@ -412,7 +409,7 @@ Partial Public Class ws_GenerarDocumentosUBS
 
                 ' Unir documentos y traer binario 
                 ' ------------------------------
-                documentosUnidos = manejadorDePlantillas.UnirDocumentos(arrayDeDocs, CInt(enPDF), rutaFicherosTemporales, nbDocSalida, salida, cCom, Session.SessionID.ToString)
+                documentosUnidos = manejadorDePlantillas.UnirDocumentos(arrayDeDocs, CInt(enPDF), rutaFicherosTemporales, nbDocSalida, salida, cCom, Session.SessionID)
                 cCom.Log("documento unido con tamaño: " + documentosUnidos.Length.ToString, "traza unir documentos", "", "")
 
                 ' Voclvemos a guardar el documento
@@ -570,7 +567,6 @@ Partial Public Class ws_GenerarDocumentosUBS
     <Ajax.AjaxMethod(Ajax.HttpSessionStateRequirement.Read)> _
     Shared Function UnirDocumentos(ByVal idAgenda As String, ByVal grupo As String, ByVal idPacks As String, ByVal titulo As String, ByVal guardarEnPDF As String) As String
 
-        Dim resultado As String = String.Empty
         Dim cCom As cComunArea
 
         Try
@@ -578,10 +574,9 @@ Partial Public Class ws_GenerarDocumentosUBS
             cCom = HttpContext.Current.Session.Item("VariablesGlobales")
             Dim rutaFicherosTemporales As String = cUtilMisc.GetPhysycalTmpPath(cCom, HttpContext.Current.Request.PhysicalApplicationPath)
             Dim manejadorGD As New ws_GenerarDocumentosUBS
-            resultado = manejadorGD.UnirDocumentosSegunGrupo(cCom, idAgenda, "PADREID", "WF_PROCESO_69_DOCUMENTOS", "DOCUMENTODATOS", "GRUPODOC", grupo, "ORDEN", _
+            Return manejadorGD.UnirDocumentosSegunGrupo(cCom, idAgenda, "PADREID", "WF_PROCESO_69_DOCUMENTOS", "DOCUMENTODATOS", "GRUPODOC", grupo, "ORDEN", _
                                                                              "WF_PROCESO_69_PACKS", idPacks, "DOCUMENTODATOS", guardarEnPDF, "0", titulo, rutaFicherosTemporales)
 
-            Return resultado
         Catch ex As Exception
             Return "Error:" + ex.Message
         End Try
