@@ -4,7 +4,7 @@ Imports System.Web.UI.WebControls
 Imports System.Web.UI.HtmlControls
 Imports System.Text
 
-Imports _comunes.cUtilCadena
+Imports _Comunes.cUtilCadena
 Imports _Apunte
 Imports _Plantillas
 Imports _Comunes
@@ -128,7 +128,7 @@ Partial Public Class ws_GenerarDocumentosUBS
         ListaDocumentos = New cGenerarDocumentosUBSAux_
         ListaDocumentos.CargarArbolDeDocumentos(cCom, idAgenda)
 
-        MiTablaHTML.Attributes("class") = "PWGD_Table"
+        MiTablaHTML.Attributes("class") = GD.Table
 
         MiFilaTr = New HtmlTableRow
         MiColTH = New HtmlTableCell("th")
@@ -296,7 +296,7 @@ Partial Public Class ws_GenerarDocumentosUBS
 
     End Sub
 
-    Private Function UnirDocumentosSegunGrupo(ByVal cCom As _Apunte.cComunArea, _
+    Private Function UnirDocumentosSegunGrupo(ByVal cCom As cComunArea, _
                    ByVal idAgenda As String, _
                    ByVal nbColId As String, _
                    ByVal nbTablaDocs As String, _
@@ -925,7 +925,7 @@ Partial Public Class ws_GenerarDocumentosUBS
             End Try
 
         End Function
-        Public ReadOnly Property CadenasDeSustitucionEnHijos() As Microsoft.VisualBasic.Collection
+        Public ReadOnly Property CadenasDeSustitucionEnHijos() As Collection
             Get
                 Dim retorno As New Collection
 
@@ -1000,7 +1000,7 @@ Partial Public Class ws_GenerarDocumentosUBS
 
 
         End Sub
-        Protected Sub Lista2Arbol(ByVal Lista As Microsoft.VisualBasic.Collection)
+        Protected Sub Lista2Arbol(ByVal Lista As Collection)
             '---------------------------------------------------------------------
             ' Recorrea la lista y crea el árbol
             '---------------------------------------------------------------------
