@@ -281,8 +281,8 @@ Partial Public Class ws_GenerarDocumentosUBS
         'ahora montamos todos las funciones = guardar, procesar, etc.
         ' 1 añadimos para todas las funciones de SUSTITUIR
 
-        For Each scriptSusituir As String In listaScriptSustituir
-            strUnirDocumentos.AppendLine(scriptSusituir)
+        For Each scriptSustituir As String In listaScriptSustituir
+            strUnirDocumentos.AppendLine(scriptSustituir)
         Next
         ' 2 añadimos para todas las funciones de UNIR
 
