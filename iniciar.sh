@@ -45,7 +45,7 @@ CONF
 nginx -e "$run/nginx.log" -c "$run/nginx.conf"
 
 for i in $(seq 60); do
-    curl -sf -o /dev/null "http://127.0.0.1:$PUERTO/estilos.css" && break
+    curl -sf -o /dev/null "http://127.0.0.1:$PUERTO/ws_GenerarDocumentosUBs.aspx?idAgenda=" && break
     sleep 1
 done
 echo "Sitio en http://127.0.0.1:$PUERTO/ws_GenerarDocumentosUBs.aspx?idAgenda=N"
